@@ -10,19 +10,17 @@ Module Program
         For Each FileName As String In Args
             Console.WriteLine(FileName & ": " & Importer.ImportImage(FileName).ToString)
             Console.WriteLine("  " & Importer.ImageWidth & " x " & Importer.ImageHeight & ", " & Importer.ImagePixelFormat.ToString)
-            PrintBuffer("Fill", Importer.FillBytes, Importer.ImageWidth)
-            PrintBuffer("Key", Importer.KeyBytes, Importer.ImageWidth)
+            PrintBuffer("Fill", Importer.FillBytes, Importer.ImageHeight)
+            PrintBuffer("Key", Importer.KeyBytes, Importer.ImageHeight)
         Next
     End Sub
 
     ''' <summary>
-    ''' Prints the buffer's length and its first row, which is the width's 3 bytes a pixel rounded
-    ''' up to a multiple of 4.
+    ''' Prints the buffer's length and its first row; all rows are the same length.
     ''' </summary>
-    Private Sub PrintBuffer(ByVal Name As String, ByVal Buffer() As Byte, ByVal Width As Integer)
+    Private Sub PrintBuffer(ByVal Name As String, ByVal Buffer() As Byte, ByVal Height As Integer)
         If Buffer Is Nothing Then Return
-        Dim RowLength As Integer = Math.Min(((Width * 3 + 3) \ 4) * 4, Buffer.Length)
-        Console.WriteLine("  " & Name & ": " & Buffer.Length & " bytes, first row " & BitConverter.ToString(Buffer, 0, RowLength))
+        Console.WriteLine("  " & Name & ": " & Buffer.Length & " bytes, first row " & BitConverter.ToString(Buffer, 0, Buffer.Length \ Height))
     End Sub
 
 End Module
