@@ -119,6 +119,8 @@ Public Class ImportImage
                 ' Each buffer is SA * Height bytes long. Every byte is written below, padding
                 ' included, so older contents kept by Preserve are overwritten.
                 ReDim Preserve m_FillBytes(SA * bx.Height - 1)
+                ' A 24-bit picture has no key, so an earlier 32-bit load's key is dropped.
+                Erase m_KeyBytes
                 LockedRectangle = New Rectangle(0, 0, bx.Width, bx.Height)
                 ' Locking in the image's own format keeps the source at 3 or 4 bytes per pixel,
                 ' which the offsets below assume.

@@ -43,6 +43,7 @@ Public Class ImportImageTests
             {Color.FromArgb(10, 20, 30), Color.FromArgb(40, 50, 60), Color.FromArgb(70, 80, 90)},
             {Color.FromArgb(1, 2, 3), Color.FromArgb(4, 5, 6), Color.FromArgb(7, 8, 9)})
         Dim Importer As New ImportImage
+        Importer.GetImageByts(SavePicture("earlier.png", PixelFormat.Format32bppArgb, ImageFormat.Png, {Color.Red}))
 
         Assert.Equal(1, Importer.GetImageByts(FileName))
         Assert.Equal(FileName, Importer.FileName)
@@ -51,6 +52,7 @@ Public Class ImportImageTests
         Assert.Equal(eImagePixelFormat.t24_Bit, Importer.ImagePixelFormat)
         Assert.Equal(New Byte() {30, 20, 10, 60, 50, 40, 90, 80, 70, 0, 0, 0,
                                  3, 2, 1, 6, 5, 4, 9, 8, 7, 0, 0, 0}, Importer.FillBytes)
+        Assert.Null(Importer.KeyBytes)
     End Sub
 
     <Fact>
